@@ -2,7 +2,7 @@ Partial Friend Class Application
 
     ' The program's start: AppControler shows the splash window, builds the main window and
     ' chooses the first screen.
-    Private Sub OnStartup(ByVal sender As Object, ByVal e As System.Windows.StartupEventArgs) Handles Me.Startup
+    Private Sub Application_Startup(ByVal sender As Object, ByVal e As System.Windows.StartupEventArgs) Handles Me.Startup
         AppControler.StartApplication()
     End Sub
 

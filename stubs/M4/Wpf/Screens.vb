@@ -27,7 +27,7 @@ Namespace M4LibWpf.Common
 
     Protected MustOverride Sub Fill()
 
-    Protected Sub AddText(ByVal text As String, Optional ByVal fontSize As Double = 14)
+    Protected Sub AddLine(ByVal text As String, Optional ByVal fontSize As Double = 14)
       panel.Children.Add(New TextBlock With {.Text = text, .FontSize = fontSize, .TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 0, 0, 8)})
     End Sub
 
@@ -56,8 +56,8 @@ Namespace M4LibWpf.MainControls
     Inherits Common.ScreenControl
 
     Protected Overrides Sub Fill()
-      AddText("Welcome", 20)
-      AddText("There is no complete DB definition yet.")
+      AddLine("Welcome", 20)
+      AddLine("There is no complete DB definition yet.")
       AddButton("DB definitions", Sub() Request(MainControlType.UserDBDefinitions))
     End Sub
   End Class
@@ -66,8 +66,8 @@ Namespace M4LibWpf.MainControls
     Inherits Common.ScreenControl
 
     Protected Overrides Sub Fill()
-      AddText("Terms of use", 20)
-      AddText("Accept the terms of use of " & M4.M4App.AppProperties.AppName & " to go on.")
+      AddLine("Terms of use", 20)
+      AddLine("Accept the terms of use of " & M4.M4App.AppProperties.AppName & " to go on.")
       AddButton("Accept", Sub()
                             M4.M4App.UserSettings.UsageAccepted = True
                             Request(MainControlType.Start)
@@ -79,8 +79,8 @@ Namespace M4LibWpf.MainControls
     Inherits Common.ScreenControl
 
     Protected Overrides Sub Fill()
-      AddText(M4.M4App.AppProperties.AppName, 20)
-      AddText(If(M4.App.LicensingInfo.Info.IsLicensed, "Licensed.", "Not licensed: the client cannot be opened."))
+      AddLine(M4.M4App.AppProperties.AppName, 20)
+      AddLine(If(M4.App.LicensingInfo.Info.IsLicensed, "Licensed.", "Not licensed: the client cannot be opened."))
     End Sub
   End Class
 
@@ -88,8 +88,8 @@ Namespace M4LibWpf.MainControls
     Inherits Common.ScreenControl
 
     Protected Overrides Sub Fill()
-      AddText("Options", 20)
-      AddText("Language: " & M4.M4App.CurrentCulture.DisplayName)
+      AddLine("Options", 20)
+      AddLine("Language: " & M4.M4App.CurrentCulture.DisplayName)
     End Sub
   End Class
 
@@ -101,9 +101,9 @@ Namespace M4LibWpf.DB
     Inherits Common.ScreenControl
 
     Protected Overrides Sub Fill()
-      AddText("DB definitions", 20)
+      AddLine("DB definitions", 20)
       For Each definition As DBDefinition In M4.M4App.DBDefinitions
-        AddText(definition.Name & ": " & If(definition.IsComplete, definition.DatabaseName, "(incomplete)"))
+        AddLine(definition.Name & ": " & If(definition.IsComplete, definition.DatabaseName, "(incomplete)"))
       Next
     End Sub
   End Class
@@ -115,7 +115,7 @@ Namespace M4LibWpf.DB
     Inherits Common.ScreenControl
 
     Protected Overrides Sub Fill()
-      AddText("Select a DB definition", 20)
+      AddLine("Select a DB definition", 20)
       For Each definition As DBDefinition In M4.M4App.CompleteDBDefinitions
         AddButton(definition.Name, Sub() M4View.Common.SharedView.BindingView.SetSelectedDBDefinition(definition))
       Next
@@ -136,9 +136,9 @@ Namespace M4LibWpf.ExceptionControls
     End Sub
 
     Protected Overrides Sub Fill()
-      AddText("The client could not be shown.", 20)
-      AddText(messageData.Message)
-      AddText(messageData.Exception.ToString, 11)
+      AddLine("The client could not be shown.", 20)
+      AddLine(messageData.Message)
+      AddLine(messageData.Exception.ToString, 11)
     End Sub
   End Class
 
@@ -152,8 +152,8 @@ Namespace M4LibWpf.ExceptionControls
     End Sub
 
     Protected Overrides Sub Fill()
-      AddText("DB test failed: " & testResult.Result.ToString, 20)
-      AddText(testResult.Message)
+      AddLine("DB test failed: " & testResult.Result.ToString, 20)
+      AddLine(testResult.Message)
     End Sub
   End Class
 
@@ -174,8 +174,8 @@ Namespace M4LibWpf.Controls
     End Sub
 
     Protected Overrides Sub Fill()
-      AddText(message)
-      If exception IsNot Nothing Then AddText(exception.ToString, 11)
+      AddLine(message)
+      If exception IsNot Nothing Then AddLine(exception.ToString, 11)
     End Sub
   End Class
 
