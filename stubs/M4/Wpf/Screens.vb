@@ -48,6 +48,25 @@ Namespace M4LibWpf.Common
     End Sub
   End Class
 
+  ''' <summary>
+  ''' A screen of fixed lines, the first as its title; a line that is Nothing is left out.
+  ''' </summary>
+  Public Class TextScreen
+    Inherits ScreenControl
+
+    Protected Lines As String()
+
+    Public Sub New(ParamArray ByVal lines As String())
+      Me.Lines = lines
+    End Sub
+
+    Protected Overrides Sub Fill()
+      For index As Integer = 0 To Lines.Length - 1
+        If Lines(index) IsNot Nothing Then AddLine(Lines(index), If(index = 0, 20, 14))
+      Next
+    End Sub
+  End Class
+
 End Namespace
 
 Namespace M4LibWpf.MainControls
@@ -127,33 +146,18 @@ End Namespace
 Namespace M4LibWpf.ExceptionControls
 
   Public Class ClientExceptionControl
-    Inherits Common.ScreenControl
-
-    Private ReadOnly messageData As MessageData
+    Inherits Common.TextScreen
 
     Public Sub New(ByVal messageData As MessageData)
-      Me.messageData = messageData
-    End Sub
-
-    Protected Overrides Sub Fill()
-      AddLine("The client could not be shown.", 20)
-      AddLine(messageData.Message)
-      AddLine(messageData.Exception.ToString, 11)
+      MyBase.New("The client could not be shown.", messageData.Message, messageData.Exception.ToString)
     End Sub
   End Class
 
   Public Class DBTestExceptionControl
-    Inherits Common.ScreenControl
-
-    Private ReadOnly testResult As TestResult
+    Inherits Common.TextScreen
 
     Public Sub New(ByVal testResult As TestResult)
-      Me.testResult = testResult
-    End Sub
-
-    Protected Overrides Sub Fill()
-      AddLine("DB test failed: " & testResult.Result.ToString, 20)
-      AddLine(testResult.Message)
+      MyBase.New("DB test failed: " & testResult.Result.ToString, testResult.Message)
     End Sub
   End Class
 
@@ -162,20 +166,11 @@ End Namespace
 Namespace M4LibWpf.Controls
 
   Public Class MessageControl
-    Inherits Common.ScreenControl
+    Inherits Common.TextScreen
     Implements IMessageControl
 
-    Private message As String
-    Private exception As Exception
-
     Public Sub ShowMessage(ByVal message As String, ByVal exception As Exception) Implements IMessageControl.ShowMessage
-      Me.message = message
-      Me.exception = exception
-    End Sub
-
-    Protected Overrides Sub Fill()
-      AddLine(message)
-      If exception IsNot Nothing Then AddLine(exception.ToString, 11)
+      Lines = {message, exception?.ToString}
     End Sub
   End Class
 
