@@ -21,7 +21,16 @@ Namespace EmployComponents
 
 #Region "Properties"
 #Region "ITitledList"
+		Private _Items As TitledListItems
 		Public Property Items As TitledListItems Implements ITitledList.Items
+			Get
+				If _Items Is Nothing Then _Items = New TitledListItems
+				Return _Items
+			End Get
+			Set(value As TitledListItems)
+				_Items = value
+			End Set
+		End Property
 		<System.Runtime.Serialization.DataMember()>
 		Private Property ItemParameter As TitledListItemParameter Implements ITitledList.ItemParameter
 
@@ -48,7 +57,7 @@ Namespace EmployComponents
 
 		''' <summary>
 		''' Returns the first template, in list order, whose key, column name and data type each
-		''' match or are left blank. An empty string or NullableDataType.Null acts as a wildcard.
+		''' match or are left blank. An empty string or NullableDataType.None acts as a wildcard.
 		''' Returns Nothing when no template matches.
 		''' </summary>
 		Public Function GetSearchFieldTemplate(ByVal accessNodeKey As String, ByVal fieldColumnName As String, ByVal accessFieldDataType As DataType) As ISearchFieldTemplate
@@ -57,7 +66,7 @@ Namespace EmployComponents
 			For Each searchFieldTemplate As SearchFieldTemplate In Me.Items
 				If searchFieldTemplate.AccessModelKey = "" OrElse searchFieldTemplate.AccessModelKey = accessNodeKey Then
 					If searchFieldTemplate.FieldColumnName = "" OrElse searchFieldTemplate.FieldColumnName = fieldColumnName Then
-						If searchFieldTemplate.AccessFieldDataType = NullableDataType.Null OrElse searchFieldTemplate.AccessFieldDataType = CType(accessFieldDataType, NullableDataType) Then
+						If searchFieldTemplate.AccessFieldDataType = NullableDataType.None OrElse searchFieldTemplate.AccessFieldDataType = CType(accessFieldDataType, NullableDataType) Then
 							' A matching template without a defined DataTemplate is skipped, so a
 							' later template can still match.
 							If searchFieldTemplate.DataTemplate.IsDefined Then

@@ -303,9 +303,9 @@ Namespace EmployElements
 					' A non-Nothing parameter takes precedence over ImagePath as the target to
 					' open.
 					If parameter IsNot Nothing Then
-						System.Diagnostics.Process.Start(parameter.ToString())
+						System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(parameter.ToString()) With {.UseShellExecute = True})
 					Else
-						System.Diagnostics.Process.Start(Me.ImagePath)
+						System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(Me.ImagePath) With {.UseShellExecute = True})
 					End If
 				End If
 			Catch ex As Exception

@@ -1,0 +1,63 @@
+Imports M4.ApplicationModel
+Imports M4.DataAdapter
+Imports M4.EmployModel
+Imports M4ComponentsView.EmployComponents
+Imports M4ComponentsView.EmployElements
+Imports M4View.Client
+
+''' <summary>
+''' The host's part, as a client program does it: a small access model in the stand-in's store and
+''' ComponentCommons with its callbacks.
+''' </summary>
+Public Class Host
+  Public ReadOnly Store As New DBAdapter
+  Public ReadOnly Person As New AccessModelNode With {.AccessKey = "Person", .Header = "Persons", .SingularHeader = "Person"}
+  Public ReadOnly Address As New AccessNode With {.AccessKey = "Address", .Header = "Addresses", .SingularHeader = "Address"}
+  Public ReadOnly Name, Phone, Born, Street As AccessField
+  Public ReadOnly Commons As New ComponentCommons
+  Public ReadOnly Root As New ComponentView(Nothing)
+  Public ReadOnly Read As New List(Of Guid)
+
+  Public Sub New()
+    Person.DataNode = New DataNode("Person", Store)
+    Address.DataNode = New DataNode("Address", Store)
+    Name = Person.AddField("Name", "Name", DataType.String)
+    Phone = Person.AddField("Phone", "Phone", DataType.String)
+    Born = Person.AddField("Born", "Born", DataType.DateTime)
+    Street = Address.AddField("Street", "Street", DataType.String)
+    Person.HeaderField = Name
+    Person.ChildNodes.Add(Address)
+    Person.SearchReaderObject = New SearchReader
+    Person.SearchParameters.Add(New SearchParameterField(Person) With {.Header = "Name", .ParameterDataField = Name.DataField})
+    Commons.ReadEmploy = AddressOf ReadEmploy
+  End Sub
+
+  Public Function Store3() As Host
+    For Each values In {({"Ann", "0301"}), ({"Bob", "0302"}), ({"Cid", "0303"})}
+      Dim row As New EmployRow(Nothing, Person)
+      row.Fields(0).FieldValue.Value = values(0)
+      row.Fields(1).FieldValue.Value = values(1)
+      row.Save()
+    Next
+    Return Me
+  End Function
+
+  Private Sub ReadEmploy(resultRow As DataRow, search As Search, parentView As ComponentView)
+    Read.Add(CType(resultRow("M4ID"), Guid))
+  End Sub
+End Class
+
+Public Class SearchViewTests
+  <Fact>
+  Public Sub OpenEmployListFindsTheOneMatchingRecord()
+    Dim host = New Host().Store3()
+    Dim view As New SearchView(host.Person, host.Commons)
+    Dim opened As Search = Nothing
+    AddHandler view.EmployListOpened, Sub(search) opened = search
+    view.SearchParameterViews(0).SearchParameterField.ParameterValue = "bob"
+    view.OpenEmployList()
+    Assert.False(view.NoRecordsFound)
+    Assert.Equal(1, opened.Result.Rows.Count)
+    Assert.Equal("0302", CStr(opened.Result.Rows(0)("Phone")))
+  End Sub
+End Class
