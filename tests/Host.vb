@@ -1,9 +1,14 @@
+Imports M4
 Imports M4.ApplicationModel
 Imports M4.DataAdapter
 Imports M4.EmployModel
 Imports M4ComponentsView.EmployComponents
 Imports M4ComponentsView.EmployElements
 Imports M4View.Client
+Imports M4View.Messaging
+
+' The tests share the stand-in's static state (message window, client app model).
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' The host's part, as a client program does it: a small access model in the stand-in's store and
@@ -26,10 +31,13 @@ Public Class Host
     Born = Person.AddField("Born", "Born", DataType.DateTime)
     Street = Address.AddField("Street", "Street", DataType.String)
     Person.HeaderField = Name
+    Phone.IsPhoneSearchNumber = True
     Person.ChildNodes.Add(Address)
     Person.SearchReaderObject = New SearchReader
     Person.SearchParameters.Add(New SearchParameterField(Person) With {.Header = "Name", .ParameterDataField = Name.DataField})
     Commons.ReadEmploy = AddressOf ReadEmploy
+    M4App.ClientAppModel = New ClientAppModel
+    TestMessageWindow.Install()
   End Sub
 
   Public Function Store3() As Host
@@ -45,6 +53,26 @@ Public Class Host
   Private Sub ReadEmploy(resultRow As DataRow, search As Search, parentView As ComponentView)
     Read.Add(CType(resultRow("M4ID"), Guid))
   End Sub
+End Class
+
+''' <summary>
+''' A message window that records what it is shown and gives the answer set beforehand.
+''' </summary>
+Public Class TestMessageWindow
+  Implements IMessageWindow
+  Public Shared ReadOnly Shown As New List(Of String)
+  Public Shared Answer As MessageResult
+
+  Public Shared Sub Install()
+    Shown.Clear()
+    Answer = MessageResult.Yes
+    MessageView.ImplementationTypeWindow = GetType(TestMessageWindow)
+  End Sub
+
+  Public Function ShowMessage(title As String, message As String, buttons As MessageButtons, severity As MessageSeverity, exception As Exception) As MessageResult Implements IMessageWindow.ShowMessage
+    Shown.Add(message)
+    Return If(buttons = MessageButtons.OK, MessageResult.OK, Answer)
+  End Function
 End Class
 
 Public Class SearchViewTests
