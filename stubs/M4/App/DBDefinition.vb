@@ -1,6 +1,7 @@
 ' Stand-in for the maker's framework: DB definitions, the DB test and the reading of the live
 ' application model.
 Imports M4.ApplicationModel
+Imports M4.DataAdapter
 Imports M4.Exceptions
 
 Namespace M4.DataAdapter
@@ -59,13 +60,13 @@ Namespace M4.ApplicationModel
     ''' Tests the selected definition against this store: the database it names must be the
     ''' store's DataSet.
     ''' </summary>
-    Public Function Test() As DataAdapter.TestResult
-      Dim definition As DataAdapter.DBDefinition = M4App.DBDefinition
-      If definition Is Nothing Then Return New DataAdapter.TestResult(DataAdapter.TestResultType.NoDefinition, "No DB definition is selected.")
+    Public Function Test() As TestResult
+      Dim definition As DBDefinition = M4App.DBDefinition
+      If definition Is Nothing Then Return New TestResult(TestResultType.NoDefinition, "No DB definition is selected.")
       If Not String.Equals(definition.DatabaseName, DataSet.DataSetName, StringComparison.OrdinalIgnoreCase) Then
-        Return New DataAdapter.TestResult(DataAdapter.TestResultType.DatabaseNotFound, "Database '" & definition.DatabaseName & "' of '" & definition.Name & "' was not found.")
+        Return New TestResult(TestResultType.DatabaseNotFound, "Database '" & definition.DatabaseName & "' of '" & definition.Name & "' was not found.")
       End If
-      Return New DataAdapter.TestResult(DataAdapter.TestResultType.Success, "Database '" & definition.DatabaseName & "' was found.")
+      Return New TestResult(TestResultType.Success, "Database '" & definition.DatabaseName & "' was found.")
     End Function
   End Class
 
