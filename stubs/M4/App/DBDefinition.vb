@@ -32,13 +32,8 @@ Namespace M4.DataAdapter
   End Enum
 
   Public Class TestResult
-    Public Sub New(ByVal result As TestResultType, ByVal message As String)
-      Me.Result = result
-      Me.Message = message
-    End Sub
-
-    Public ReadOnly Property Result As TestResultType
-    Public ReadOnly Property Message As String
+    Public Property Result As TestResultType
+    Public Property Message As String
   End Class
 
   Public Class AppModelDataAdapter
@@ -62,11 +57,11 @@ Namespace M4.ApplicationModel
     ''' </summary>
     Public Function Test() As TestResult
       Dim definition As DBDefinition = M4App.DBDefinition
-      If definition Is Nothing Then Return New TestResult(TestResultType.NoDefinition, "No DB definition is selected.")
+      If definition Is Nothing Then Return New TestResult With {.Result = TestResultType.NoDefinition, .Message = "No DB definition is selected."}
       If Not String.Equals(definition.DatabaseName, DataSet.DataSetName, StringComparison.OrdinalIgnoreCase) Then
-        Return New TestResult(TestResultType.DatabaseNotFound, "Database '" & definition.DatabaseName & "' of '" & definition.Name & "' was not found.")
+        Return New TestResult With {.Result = TestResultType.DatabaseNotFound, .Message = "Database '" & definition.DatabaseName & "' of '" & definition.Name & "' was not found."}
       End If
-      Return New TestResult(TestResultType.Success, "Database '" & definition.DatabaseName & "' was found.")
+      Return New TestResult With {.Result = TestResultType.Success, .Message = "Database '" & definition.DatabaseName & "' was found."}
     End Function
   End Class
 

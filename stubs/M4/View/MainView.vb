@@ -109,12 +109,6 @@ Namespace M4View.Messaging
     End Sub
 
     Public ReadOnly Property Exception As Exception
-
-    Public ReadOnly Property Message As String
-      Get
-        Return Exception.Message
-      End Get
-    End Property
   End Class
 
 End Namespace

@@ -149,7 +149,7 @@ Namespace M4LibWpf.ExceptionControls
     Inherits Common.TextScreen
 
     Public Sub New(ByVal messageData As MessageData)
-      MyBase.New("The client could not be shown.", messageData.Message, messageData.Exception.ToString)
+      MyBase.New("The client could not be shown.", messageData.Exception.Message, messageData.Exception.ToString)
     End Sub
   End Class
 
