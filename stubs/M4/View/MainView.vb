@@ -12,14 +12,7 @@ Namespace M4View.Common
     Sub OnClosing(ByRef cancel As Boolean)
   End Interface
 
-  Public Interface IClipboard
-    Sub SetText(ByVal text As String)
-  End Interface
-
   Public Class ClipboardView
-    ''' <summary>
-    ''' The class implementing IClipboard.
-    ''' </summary>
     Public Shared Property ImplementationType As Type
   End Class
 
@@ -115,17 +108,7 @@ End Namespace
 
 Namespace M4.Dialogs
 
-  Public Interface IFileDialog
-    ''' <summary>
-    ''' The path of the file the user picks; Nothing when cancelled.
-    ''' </summary>
-    Function SelectFile(ByVal filter As String) As String
-  End Interface
-
   Public Class FileDialogView
-    ''' <summary>
-    ''' The class implementing IFileDialog.
-    ''' </summary>
     Public Shared Property ImplementationType As Type
   End Class
 

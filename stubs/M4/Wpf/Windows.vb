@@ -49,11 +49,6 @@ Namespace M4LibWpf.Common
   End Class
 
   Public Class ClipboardWpf
-    Implements M4View.Common.IClipboard
-
-    Public Sub SetText(ByVal text As String) Implements M4View.Common.IClipboard.SetText
-      Clipboard.SetText(text)
-    End Sub
   End Class
 
 End Namespace
@@ -61,13 +56,6 @@ End Namespace
 Namespace M4LibWpf.Dialogs
 
   Public Class FileDialog
-    Implements M4.Dialogs.IFileDialog
-
-    Public Function SelectFile(ByVal filter As String) As String Implements M4.Dialogs.IFileDialog.SelectFile
-      Dim dialog As New Microsoft.Win32.OpenFileDialog With {.Filter = filter}
-      If dialog.ShowDialog() = True Then Return dialog.FileName
-      Return Nothing
-    End Function
   End Class
 
 End Namespace
