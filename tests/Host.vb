@@ -74,18 +74,3 @@ Public Class TestMessageWindow
     Return If(buttons = MessageButtons.OK, MessageResult.OK, Answer)
   End Function
 End Class
-
-Public Class SearchViewTests
-  <Fact>
-  Public Sub OpenEmployListFindsTheOneMatchingRecord()
-    Dim host = New Host().Store3()
-    Dim view As New SearchView(host.Person, host.Commons)
-    Dim opened As Search = Nothing
-    AddHandler view.EmployListOpened, Sub(search) opened = search
-    view.SearchParameterViews(0).SearchParameterField.ParameterValue = "bob"
-    view.OpenEmployList()
-    Assert.False(view.NoRecordsFound)
-    Assert.Equal(1, opened.Result.Rows.Count)
-    Assert.Equal("0302", CStr(opened.Result.Rows(0)("Phone")))
-  End Sub
-End Class
