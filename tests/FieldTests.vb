@@ -152,6 +152,8 @@ Public Class VoiceAdapterViewTests
     Assert.Same(outgoing, voice.SelectedVoiceCall)
     Assert.False(voice.PickUpEnabled)
     Assert.Equal("0302", voice.DialedNumbers.Single())
+    Assert.Same(outgoing, voice.OnOutgoing("out", "0300", "0302"))
+    Assert.Equal(2, voice.VoiceCalls.Count)
 
     voice.SelectedVoiceCall = incoming
     Dim data As New EmployCallData With {.Number = "0301"}

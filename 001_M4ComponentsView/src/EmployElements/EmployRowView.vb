@@ -548,6 +548,7 @@ Namespace EmployElements
       ' a parent's per-key list.
       If ParentEmployRowView IsNot Nothing Then
         ParentEmployRowView.ChildEmployRows(EmployRow.AccessNode.AccessKey).Remove(Me)
+        If ParentEmployRowView.SelectedChildRow(EmployRow.AccessNode.AccessKey) Is Me Then ParentEmployRowView.SelectedChildRow(EmployRow.AccessNode.AccessKey) = Nothing
       End If
       EmployRow.RemoveFromEmployTree()
       ' When this row is the only child of its folder, the folder is closed instead, so no empty

@@ -250,7 +250,7 @@ Namespace EmployElements
       Dim cachedSearch As M4.EmployModel.Search = Me.Search
       Dim parentView As M4View.Client.ComponentView = Me.Parent
 
-      ComponentCommons.CloseEmploy(Me)
+      If Not ComponentCommons.CloseEmploy(Me) Then Return
 
       cachedSearch.RefreshOnly = True
       cachedSearch.AccessModelNode.SearchReaderObject.ReadSearchResult(cachedSearch)

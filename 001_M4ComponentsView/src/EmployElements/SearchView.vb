@@ -195,7 +195,7 @@ Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandle
                 searchParameter.ParameterValue = callPhoneNumber
             Next
             ' The call search passes True, so a record matching any one phone field is found.
-            If SearchParameters.Count <> 0 Then
+            If callSearchParameters.Count <> 0 Then
                 OpenEmployList(callSearchParameters, True)
             End If
         End If
@@ -213,7 +213,7 @@ Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandle
             Dim searchResult As EmployModel.Search = New EmployModel.Search(AccessModelNode, SearchParameters.TemplateCopy)
             searchResult.ResultType = ApplicationModel.SearchResultType.SearchAndExport
             searchResult.AccessModelNode.SearchReaderObject.ReadSearchResult(searchResult)
-            For Each searchParameter As ApplicationModel.SearchParameterField In AccessModelNode.SearchParameters
+            For Each searchParameter As ApplicationModel.SearchParameterField In SearchParameters
                 If searchParameter.ResetOnSearch Then searchParameter.Reset()
             Next
             ' NoRecordsFound is set before exporting, and the export still runs when there are

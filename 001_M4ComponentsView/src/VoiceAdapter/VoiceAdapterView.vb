@@ -164,9 +164,9 @@ Public Class VoiceAdapterView
             call1.Bound = BoundType.Outgoing
             call1.CallingNumber = callingNumber
             call1.CalledNumber = calledNumber
+            VoiceCalls.Add(call1)
         End If
         call1.CallState = CallState.Dialing
-        VoiceCalls.Add(call1)
         SelectedVoiceCall = call1
         ' Every outgoing notice appends to the history, including duplicate numbers.
         DialedNumbers.Add(calledNumber)
