@@ -154,11 +154,11 @@ Public Class AppControler
         Catch ex As Exception
             Dim controlName As String
             If control Is Nothing Then controlName = "[Nothing]" Else controlName = control.ToString
-            Dim ecDm As IMessageControl = MessageView.GetControl("Exception loading " & controlName & ":" & vbCrLf, ex)
-            MainWindow.ShowComponent(ecDm)
+            Dim messageControl As IMessageControl = MessageView.GetControl("Exception loading " & controlName & ":" & vbCrLf, ex)
+            MainWindow.ShowComponent(messageControl)
             ' The error message becomes the current control, so the next ShowControl call clears
             ' it like any other view.
-            currentControl = ecDm
+            currentControl = messageControl
         End Try
 
     End Sub

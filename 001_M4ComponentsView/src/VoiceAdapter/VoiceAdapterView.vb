@@ -99,14 +99,14 @@ Public Class VoiceAdapterView
         End If
     End Sub
     Function GetVoiceCall(ByVal callID As String) As VoiceCall
-        For Each call1 As VoiceCall In VoiceCalls
-            If call1.CallID = callID Then
+        For Each voiceCall As VoiceCall In VoiceCalls
+            If voiceCall.CallID = callID Then
                 ' Stored call data is attached to the call the first time the call is looked up
                 ' after the data has been stored under its ID.
-                If call1.EmployCallData Is Nothing AndAlso EmployCallData.ContainsKey(callID) Then
-                    call1.EmployCallData = EmployCallData(callID)
+                If voiceCall.EmployCallData Is Nothing AndAlso EmployCallData.ContainsKey(callID) Then
+                    voiceCall.EmployCallData = EmployCallData(callID)
                 End If
-                Return call1
+                Return voiceCall
             End If
         Next
         Return Nothing
@@ -144,55 +144,55 @@ Public Class VoiceAdapterView
     ''' it is the only call.
     ''' </summary>
     Public Function OnIncoming(ByVal callID As String, ByVal callingNumber As String, ByVal calledNumber As String) As VoiceCall
-        Dim call1 As New VoiceCall
-        call1.CallID = callID
-        call1.Bound = BoundType.Incoming
-        call1.CallingNumber = callingNumber
-        call1.CalledNumber = calledNumber
-        call1.CallState = CallState.Incoming
-        VoiceCalls.Add(call1)
-        Return call1
+        Dim voiceCall As New VoiceCall
+        voiceCall.CallID = callID
+        voiceCall.Bound = BoundType.Incoming
+        voiceCall.CallingNumber = callingNumber
+        voiceCall.CalledNumber = calledNumber
+        voiceCall.CallState = CallState.Incoming
+        VoiceCalls.Add(voiceCall)
+        Return voiceCall
     End Function
     Public Function OnOutgoing(ByVal callID As String, ByVal callingNumber As String, ByVal calledNumber As String) As VoiceCall
         If callID Is Nothing Then Throw New ArgumentNullException("callID")
         If callingNumber Is Nothing Then Throw New ArgumentNullException("callingNumber")
         If calledNumber Is Nothing Then Throw New ArgumentNullException("calledNumber")
-        Dim call1 As VoiceCall = GetVoiceCall(callID)
-        If call1 Is Nothing Then
-            call1 = New VoiceCall
-            call1.CallID = callID
-            call1.Bound = BoundType.Outgoing
-            call1.CallingNumber = callingNumber
-            call1.CalledNumber = calledNumber
-            VoiceCalls.Add(call1)
+        Dim voiceCall As VoiceCall = GetVoiceCall(callID)
+        If voiceCall Is Nothing Then
+            voiceCall = New VoiceCall
+            voiceCall.CallID = callID
+            voiceCall.Bound = BoundType.Outgoing
+            voiceCall.CallingNumber = callingNumber
+            voiceCall.CalledNumber = calledNumber
+            VoiceCalls.Add(voiceCall)
         End If
-        call1.CallState = CallState.Dialing
-        SelectedVoiceCall = call1
+        voiceCall.CallState = CallState.Dialing
+        SelectedVoiceCall = voiceCall
         ' Every outgoing notice appends to the history, including duplicate numbers.
         DialedNumbers.Add(calledNumber)
-        Return call1
+        Return voiceCall
     End Function
 
     Public Function OnEstablished(ByVal callID As String) As VoiceCall
         If callID Is Nothing Then Throw New ArgumentNullException("callID")
-        Dim call1 As VoiceCall = GetVoiceCall(callID)
-        If call1 Is Nothing Then Throw New CallNotFoundException(callID)
-        call1.CallState = CallState.Established
-        Return call1
+        Dim voiceCall As VoiceCall = GetVoiceCall(callID)
+        If voiceCall Is Nothing Then Throw New CallNotFoundException(callID)
+        voiceCall.CallState = CallState.Established
+        Return voiceCall
     End Function
     Public Function OnCleared(ByVal callID As String, ByVal writeCall As Boolean) As VoiceCall
         If callID Is Nothing Then Throw New ArgumentNullException("callID")
-        Dim call1 As VoiceCall = GetVoiceCall(callID)
-        If call1 Is Nothing Then Throw New CallNotFoundException(callID)
+        Dim voiceCall As VoiceCall = GetVoiceCall(callID)
+        If voiceCall Is Nothing Then Throw New CallNotFoundException(callID)
         ' The state is set to Cleared before the selection is dropped. Removing the call may then
         ' select the single remaining call.
-        call1.CallState = CallState.Cleared
+        voiceCall.CallState = CallState.Cleared
         SelectedVoiceCall = Nothing
-        VoiceCalls.Remove(call1)
+        VoiceCalls.Remove(voiceCall)
         ' The call is written after it leaves the list; the returned object keeps its final state.
-        If writeCall Then M4.DataAdapter.VoiceDataAdapter.WriteVoiceCall(call1)
+        If writeCall Then M4.DataAdapter.VoiceDataAdapter.WriteVoiceCall(voiceCall)
         If EmployCallData.ContainsKey(callID) Then EmployCallData.Remove(callID)
-        Return call1
+        Return voiceCall
     End Function
 
     Private Sub OnCallStateChanged()
