@@ -17,7 +17,7 @@ Namespace EmployElements
     Public NextRow As System.Data.DataRowView
 #End Region
 
-#Region "Constructure"
+#Region "Constructor"
     Public Sub New(ByVal parent As M4View.Client.ComponentView, ByVal employRow As M4.EmployModel.EmployRow, ByVal search As M4.EmployModel.Search, ByVal componentCommons As M4ComponentsView.EmployComponents.ComponentCommons)
       MyBase.New(parent, Nothing, employRow, componentCommons)
       Me.Search = search

@@ -19,7 +19,7 @@ Namespace EmployElements
 
 #Region "Initialize"
     Public Sub New(ByVal parent As M4View.Client.ComponentView, ByVal searchView As SearchView, ByVal search As M4.EmployModel.Search, ByVal componentCommons As M4ComponentsView.EmployComponents.ComponentCommons)
-      MyBase.New(parent, 0)
+      MyBase.New(parent, False)
 
       If search Is Nothing Then
         Throw New ArgumentNullException("search")
