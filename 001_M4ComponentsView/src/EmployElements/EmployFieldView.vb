@@ -339,13 +339,13 @@ Namespace EmployElements
 		Private Sub DeleteImage()
 			Dim imagePathProperties As ImagePathProperties = CType(Me.EmployField.AccessField.DataField.DataProperties, ApplicationModel.ImagePathProperties)
 			If EmployField.FieldValue.HasValidatedValue Then
-				Dim guid = EmployField.FieldValue.ValidatedValue.ToString.Split("|")
+				Dim pathAndGuid = EmployField.FieldValue.ValidatedValue.ToString.Split("|")
 				' The field is cleared before the repository file is deleted. If the delete
 				' throws, the field stays cleared.
 				EmployField.FieldValue.Value = Nothing
 				ImportPath = Nothing
 				If imagePathProperties.ImageRepository <> "" Then
-					System.IO.File.Delete(System.IO.Path.Combine(imagePathProperties.ImageRepository, guid(1) + "." + System.IO.Path.GetExtension(guid(0))))
+					System.IO.File.Delete(System.IO.Path.Combine(imagePathProperties.ImageRepository, pathAndGuid(1) + "." + System.IO.Path.GetExtension(pathAndGuid(0))))
 				End If
 			End If
 		End Sub
@@ -451,26 +451,24 @@ Namespace EmployElements
 					If Me.EmployField.AccessField.DataField.DataProperties.IsNullable Then
 						_selectionItemsView.Add(New SelectionItem)
 					End If
-					Dim startValueEqulsFirstItem As Boolean
+					Dim startValueIsSelectionItem As Boolean
 					If Me.EmployField.FieldValue.HasStartValue Then
 						Dim startValue = Me.EmployField.FieldValue.StartValueString
 						For Each selectionItem In Me.EmployField.AccessField.SelectionItems
 							' Items are matched by their string form against StartValueString.
 							If selectionItem.Value.ToString = startValue Then
-								startValueEqulsFirstItem = True
+								startValueIsSelectionItem = True
 								Exit For
 							End If
 						Next
-						If startValueEqulsFirstItem = False Then
+						If startValueIsSelectionItem = False Then
 							Dim startValueItem As New SelectionItem
 							startValueItem.Header = ValueObject.FormatString(Me.EmployField.FieldValue.StartValue, Me.EmployField.AccessField)
 							startValueItem.Value = Me.EmployField.FieldValue.StartValue
 							_selectionItemsView.Add(startValueItem)
 						End If
 					End If
-					Dim selectionItemsContainer As New CollectionContainer()
-					selectionItemsContainer.Collection = Me.EmployField.AccessField.SelectionItems
-					_selectionItemsView.Add(selectionItemsContainer)
+					_selectionItemsView.Add(New CollectionContainer With {.Collection = Me.EmployField.AccessField.SelectionItems})
 				End If
 				Return _selectionItemsView
 			End Get

@@ -19,7 +19,7 @@ Namespace EmployElements
 
 #Region " Construction and Destruction "
 
-    Public Sub New(parentView As ComponentView, parentEmploRowView As EmployRowView, employRow As EmployRow, componentCommons As ComponentCommons)
+    Public Sub New(parentView As ComponentView, parentEmployRowView As EmployRowView, employRow As EmployRow, componentCommons As ComponentCommons)
 
       MyBase.New(parentView)
 
@@ -27,11 +27,11 @@ Namespace EmployElements
       If employRow Is Nothing Then Throw New ArgumentNullException("employRow")
       If componentCommons Is Nothing Then Throw New ArgumentNullException("componentCommons")
 
-      OnNew(parentView, parentEmploRowView, employRow, componentCommons)
+      OnNew(parentView, parentEmployRowView, employRow, componentCommons)
 
     End Sub
 
-    Public Sub New(parentView As ComponentView, parentEmploRowView As EmployRowView, employRow As EmployRow, componentCommons As ComponentCommons, excludeFromTree As Boolean)
+    Public Sub New(parentView As ComponentView, parentEmployRowView As EmployRowView, employRow As EmployRow, componentCommons As ComponentCommons, excludeFromTree As Boolean)
 
       MyBase.New(parentView, excludeFromTree)
 
@@ -39,20 +39,20 @@ Namespace EmployElements
       If employRow Is Nothing Then Throw New ArgumentNullException("employRow")
       If componentCommons Is Nothing Then Throw New ArgumentNullException("componentCommons")
 
-      OnNew(parentView, parentEmploRowView, employRow, componentCommons)
+      OnNew(parentView, parentEmployRowView, employRow, componentCommons)
 
     End Sub
 
-    Public Sub New(parentEmploRowView As EmployRowView, employRow As EmployRow, componentCommons As ComponentCommons, excludeFromTree As Boolean)
+    Public Sub New(parentEmployRowView As EmployRowView, employRow As EmployRow, componentCommons As ComponentCommons, excludeFromTree As Boolean)
 
-      MyBase.New(parentEmploRowView, excludeFromTree)
+      MyBase.New(parentEmployRowView, excludeFromTree)
 
-      If parentEmploRowView Is Nothing Then Throw New ArgumentNullException("parentEmploRowView")
+      If parentEmployRowView Is Nothing Then Throw New ArgumentNullException("parentEmployRowView")
       If employRow Is Nothing Then Throw New ArgumentNullException("employRow")
       If componentCommons Is Nothing Then Throw New ArgumentNullException("componentCommons")
 
       ' The parent row view also serves as the parent component view.
-      OnNew(parentEmploRowView, parentEmploRowView, employRow, componentCommons)
+      OnNew(parentEmployRowView, parentEmployRowView, employRow, componentCommons)
 
     End Sub
 
@@ -60,10 +60,10 @@ Namespace EmployElements
     ''' The fields must be set before anything else here, because AddChildRows reads EmployRow and
     ''' ComponentCommons through this instance.
     ''' </summary>
-    Private Sub OnNew(parentView As ComponentView, parentEmploRowView As EmployRowView, newEmployRow As EmployRow, newComponentCommons As ComponentCommons)
+    Private Sub OnNew(parentView As ComponentView, parentEmployRowView As EmployRowView, newEmployRow As EmployRow, newComponentCommons As ComponentCommons)
 
       _EmployRow = newEmployRow
-      _ParentEmployRowView = parentEmploRowView
+      _ParentEmployRowView = parentEmployRowView
       _ComponentCommons = newComponentCommons
 
       ' A row still carrying the node's default singular header gets a name derived from it and
@@ -164,10 +164,8 @@ Namespace EmployElements
         ' reflected.
         If mEmployFieldViews Is Nothing Then
           mEmployFieldViews = New List(Of EmployFieldView)
-          Dim EmployFieldView As EmployFieldView
           For Each EmployField As EmployField In Me.EmployRow.Fields
-            EmployFieldView = New EmployFieldView(EmployField, Me)
-            mEmployFieldViews.Add(EmployFieldView)
+            mEmployFieldViews.Add(New EmployFieldView(EmployField, Me))
           Next
         End If
         Return mEmployFieldViews
@@ -411,8 +409,7 @@ Namespace EmployElements
 
     Public Function AddChildRow(ByVal node As AccessNode) As EmployRowView
       ' The new model row is created with this row as its parent.
-      Dim MyEmployRow As New EmployRow(EmployRow, node)
-      Return AddChildRow(MyEmployRow)
+      Return AddChildRow(New EmployRow(EmployRow, node))
     End Function
 
     Private Sub AddChildRows()

@@ -66,8 +66,7 @@ Namespace EmployElements
                         ' Nullable fields get an empty item first, so no value can be chosen.
                         _SelectionItemsView.Add(New SelectionItem)
                     End If
-                    Dim collectionContainer As New CollectionContainer With {.Collection = SearchParameterField.SelectionItems}
-                    _SelectionItemsView.Add(collectionContainer)
+                    _SelectionItemsView.Add(New CollectionContainer With {.Collection = SearchParameterField.SelectionItems})
                 End If
                 Return _SelectionItemsView
             End Get

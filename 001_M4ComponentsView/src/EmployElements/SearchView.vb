@@ -65,8 +65,7 @@ Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandle
         ' search with their preset values.
         For Each searchParameter As SearchParameterField In SearchParameters
             If searchParameter.IsVisible Then
-                Dim parameterView As New SearchParameterView(searchParameter, componentCommons)
-                _SearchParameterViews.Add(parameterView)
+                _SearchParameterViews.Add(New SearchParameterView(searchParameter, componentCommons))
             End If
         Next
         SetCallHandling()
